@@ -303,13 +303,13 @@ Public Class Main
         ' A value longer than PathMaxSize (190) is cut off by GetPrivateProfileString, which is
         ' why the folder box uses the same limit.
         Dim strBuff As New StringBuilder(PathMaxSize)
-        Dim strBuff2 As String
+        Dim strIniFolder As String
         Dim strPath As String
 
         '共通フォルダ内絶対パスを取得
-        strBuff2 = ExpandEnvironmentVariables("%allusersprofile%") & "\Application Data\DigiUserSoftData"
+        strIniFolder = ExpandEnvironmentVariables("%allusersprofile%") & "\Application Data\DigiUserSoftData"
 
-        strPath = strBuff2 & "\C1DigiUserSoft.ini"
+        strPath = strIniFolder & "\C1DigiUserSoft.ini"
 
         ret = IniFIleGetErr
         Try
