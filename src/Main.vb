@@ -297,7 +297,7 @@ Public Class Main
     ''' </summary>
     Private Function fncIniFileGet() As Integer
         Dim ret As Integer
-        Dim i, FromIntLength, ToIntLength As Integer
+        Dim i, FromIntPos, ToIntPos As Integer
         Dim NewStrValue As String
         Dim OldStrValue As String
         ' A value longer than PathMaxSize (190) is cut off by GetPrivateProfileString, which is
@@ -321,11 +321,11 @@ Public Class Main
 
                     ' Only the first %NAME% pair is expanded. For "%APPDATA%\x", From = 1, To = 9,
                     ' and Substring(0, 9) gives "%APPDATA%".
-                    FromIntLength = InStr(tbIniFile(i).strGetValue, "%")
-                    If (0 < FromIntLength) Then
-                        ToIntLength = InStr(FromIntLength + 1, tbIniFile(i).strGetValue, "%")
-                        If (0 < ToIntLength) Then
-                            OldStrValue = tbIniFile(i).strGetValue.Substring(FromIntLength - 1, ToIntLength - FromIntLength + 1)
+                    FromIntPos = InStr(tbIniFile(i).strGetValue, "%")
+                    If (0 < FromIntPos) Then
+                        ToIntPos = InStr(FromIntPos + 1, tbIniFile(i).strGetValue, "%")
+                        If (0 < ToIntPos) Then
+                            OldStrValue = tbIniFile(i).strGetValue.Substring(FromIntPos - 1, ToIntPos - FromIntPos + 1)
                             NewStrValue = ExpandEnvironmentVariables(OldStrValue)
                             tbIniFile(i).strGetValue = tbIniFile(i).strGetValue.Replace(OldStrValue, NewStrValue)
                         End If
